@@ -14,10 +14,10 @@ Public Class ExcelConverter
     End Function
 
     Public Shared Function ToExcel(dt As DataTable, fullPath As String, ByRef result As String) As Boolean
-        Cursor.Current = Windows.Forms.Cursors.WaitCursor
+        Cursor.Current = Cursors.WaitCursor
 
         If Not Directory.Exists(Path.GetDirectoryName(fullPath)) Then
-            Cursor.Current = Windows.Forms.Cursors.Default
+            Cursor.Current = Cursors.Default
             result = "The Directory does not exist or could not be found"
             Return False
         End If
@@ -79,7 +79,7 @@ Public Class ExcelConverter
                 xltConn.Close()
             End Using
         End Using
-        Cursor.Current = Windows.Forms.Cursors.Default
+        Cursor.Current = Cursors.Default
         Return True
     End Function
 
@@ -90,16 +90,16 @@ Public Class ExcelConverter
     Public Shared Function ToDataSet(fullPath As String, ByRef result As String) As DataSet
 
         Dim ds As DataSet = New DataSet()
-        Cursor.Current = Windows.Forms.Cursors.WaitCursor
+        Cursor.Current = Cursors.WaitCursor
 
         If Not File.Exists(fullPath) Then
-            Cursor.Current = Windows.Forms.Cursors.Default
+            Cursor.Current = Cursors.Default
             result = "The File does not Exist or could not be found"
             Return Nothing
         End If
 
         If Not {".xlsx", ".xls", ".xlsm", ".xlsb"}.Contains(Path.GetExtension(fullPath)) Then
-            Cursor.Current = Windows.Forms.Cursors.Default
+            Cursor.Current = Cursors.Default
             result = "The file is not of the file extension 'xls', 'xlsx', 'xlsm', or 'xlsb'"
             Return Nothing
         End If
@@ -128,7 +128,7 @@ Public Class ExcelConverter
                     ds.Tables.Add(ds2.Tables(0).Copy)
                 Next
             Catch ex As Exception
-                Cursor.Current = Windows.Forms.Cursors.Default
+                Cursor.Current = Cursors.Default
                 result = ex.Message
                 Return Nothing
             Finally
@@ -136,7 +136,7 @@ Public Class ExcelConverter
             End Try
         End Using
 
-        Cursor.Current = Windows.Forms.Cursors.Default
+        Cursor.Current = Cursors.Default
         Return ds
     End Function
 

@@ -13,13 +13,13 @@ Namespace Misc
         '---[STRING EXTENSIONS]---
 
         ''' <summary>If Start Index is out of range then returns empty string ""</summary>
-        <DebuggerHidden>
+        <DebuggerHidden, System.Runtime.CompilerServices.Extension>
         Public Function SafeSubstring(ByVal s As String, ByVal startIndex As Integer) As String
             Return SafeSubstring(s, startIndex, -1)
         End Function
 
         ''' <summary>If Start Index is out of range then returns empty string ""</summary>
-        <DebuggerHidden>
+        <DebuggerHidden, System.Runtime.CompilerServices.Extension>
         Public Function SafeSubstring(ByVal s As String, ByVal startIndex As Integer, ByVal length As Integer) As String
 
             'https://msdn.microsoft.com/en-us/library/system.string.substring(v=vs.110).aspx
@@ -192,7 +192,7 @@ Namespace Misc
         Public Function Remove(ByVal s As String, ParamArray Strings() As String) As String
             ' Removals run in the order given, and one removal can join text that a later entry
             ' then removes. An empty entry makes String.Replace throw.
-            For Each str In Strings
+            For Each str As String In Strings
                 s = s.Replace(str, String.Empty)
             Next
             Return s
@@ -201,7 +201,7 @@ Namespace Misc
         ''' <summary>Containment Search</summary>
         <DebuggerHidden>
         Public Function Contains(ByVal s As String, ParamArray Strings() As String) As Boolean
-            For Each str In Strings
+            For Each str As String In Strings
                 ' An empty entry matches any string, since String.Contains("") is True.
                 If s.Contains(str) Then
                     Return True
@@ -332,7 +332,7 @@ Namespace Misc
         '---[DataTable EXTENSIONS]---
 
         ''' <summary>Copies DataTable to Type DataTable</summary>
-        <DebuggerHidden>
+        <DebuggerHidden, System.Runtime.CompilerServices.Extension>
         Public Function ToTyped(Of T As {New, DataTable})(ByVal dt As DataTable) As T
             Return ToTyped(Of T)(dt, "")
         End Function
@@ -450,7 +450,7 @@ Namespace Misc
 
         '---[MODIFY ObjectS]---
         ''' <summary>Modifies S and Returns Modified S</summary>
-        <DebuggerHidden>
+        <DebuggerHidden, System.Runtime.CompilerServices.Extension>
         Public Function TrimSet(ByRef s As String) As String
             ' The caller's variable is changed as well as returned, which is why Str2File can call
             ' TrimSet without using its result. A null s throws.
