@@ -174,13 +174,13 @@ Public Class OleDbConnect
         Return res
     End Function
     Shared Overloads Function GetServer(ByVal connectionString As String) As String
-        Return New SqlConnect(connectionString).Server
+        Return New OleDbConnect(connectionString).Server
     End Function
     Shared Overloads Function GetServer(ByVal connection As System.Data.OleDb.OleDbConnection) As String
         Return connection.DataSource
     End Function
     Shared Overloads Function GetDatabase(ByVal connectionString As String) As String
-        Return New SqlConnect(connectionString).Database
+        Return New OleDbConnect(connectionString).Database
     End Function
     Shared Overloads Function GetDatabase(ByVal connection As System.Data.OleDb.OleDbConnection) As String
         Return connection.Database
@@ -390,7 +390,7 @@ Public Module Extensions
             If f = "''" Then
                 Return "[]"
             Else
-                Return "[" & f.SafeSubstring(1, str.Length) & "]"
+                Return "[" & f.SafeSubstring(1, f.Length - 2) & "]"
             End If
         End If
     End Function
