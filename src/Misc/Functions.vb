@@ -101,7 +101,11 @@ Namespace Misc
 
         <DebuggerHidden>
         Public Function MachineRam(Optional ByVal MemorySize As Mem = Mem.GB) As Decimal
-            Return Nothing
+            ' Total physical memory in bytes, scaled to the unit asked for: 8 bits to a byte, then
+            ' 1024 between each byte unit.
+            Dim bytes As Decimal = New Microsoft.VisualBasic.Devices.ComputerInfo().TotalPhysicalMemory
+            If MemorySize = Mem.BIT Then Return bytes * 8
+            Return bytes / CDec(1024 ^ (MemorySize - Mem.BYTE))
         End Function
 
         <DebuggerHidden>
