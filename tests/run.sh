@@ -6,4 +6,4 @@ cd "$(dirname "$0")/.."
 dotnet build tests/ObvaRix.Tests.vbproj -nologo -v q
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 MONO_IOMAP=all xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
-  tests/bin/Debug/net48/ObvaRix.Tests.dll -parallel none "$@"
+  tests/bin/Debug/net48/ObvaRix.Tests.dll "$@"
