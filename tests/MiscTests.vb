@@ -33,6 +33,7 @@ Public Class MiscTests
     Public Sub Break_SplitsAtDelimiterOrDashesAndHonoursMaxLength()
         Assert.Equal("ab" & vbNewLine & "cd" & vbNewLine & "ef", Break("ab cd ef", 4))
         Assert.Equal("ab" & vbNewLine & ",cd", Break("ab,cd", 4, ","c))
+        Assert.Equal("alpha" & vbNewLine & ",beta" & vbNewLine & ",gam-" & vbNewLine & "ma", Break("alpha,beta,gamma", 5, ","c))
         Assert.Equal("abc-" & vbNewLine & "def-" & vbNewLine & "gh", Break("abcdefgh", 4, " "c))
         Assert.Equal("abc-" & vbNewLine & "def", Break("abcdefgh", 4, " "c, 6))
         Assert.Equal("abc", Break("abc", 4))

@@ -93,8 +93,8 @@ Namespace Misc
                 ' Scans back from index CharsPerline, one past the line width, so a delimiter just
                 ' after a full line still splits there. The delimiter starts the remainder and is
                 ' removed by TrimStart only when it is white space. Example: "ab cd ef" with 4
-                ' gives "ab", "cd", "ef".
-                For i = CharsPerline To 0 Step -1
+                ' gives "ab", "cd", "ef". A delimiter at index 0 is never a split point.
+                For i = CharsPerline To 1 Step -1
                     If s(i) = Delimiter Then
                         Return SafeSubstring(s, 0, i) & vbNewLine & Break(SafeSubstring(s, i, (s.Length - i)).TrimStart, CharsPerline, Delimiter)
                     End If
