@@ -25,6 +25,10 @@ Public Class MailTests
             Assert.Equal(New FileInfo(png).Length, image.ContentStream.Length)
         End Using
         Assert.Empty(New SecureMail.HtmlTextBody("<p>plain</p>").ToView.LinkedResources)
+        Using html = New SecureMail.HtmlTextBody().ToView
+            Assert.Equal("text/html", html.ContentType.MediaType)
+            Assert.Empty(html.LinkedResources)
+        End Using
     End Sub
 
     <Fact>

@@ -143,7 +143,7 @@ Namespace Mail
                 Dim view As AlternateView = AlternateView.CreateAlternateViewFromString(Me.Body, Nothing, MediaTypeNames.Text.Html)
                 ' The image is read from the file named by Lrfn, and the HTML body refers to it
                 ' through "cid:" followed by Cid.
-                If Not Me.Lrfn Is Nothing Then
+                If Not String.IsNullOrEmpty(Me.Lrfn) Then
                     Dim img As New LinkedResource(Me.Lrfn)
                     img.ContentId = Me.Cid
                     view.LinkedResources.Add(img)
