@@ -1,5 +1,7 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Reflection
+Imports System.Threading
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Spreadsheet
 Imports ObvaRix.Excel
@@ -16,8 +18,9 @@ Public Class ExcelTests
         dt.Columns.Add("Price", GetType(Decimal))
         dt.Columns.Add("Shipped", GetType(DateTime))
         dt.Columns.Add("Paid", GetType(Boolean))
-        dt.Rows.Add("Paper", 5, 2.5D, New DateTime(2016, 5, 24, 12, 0, 0), True)
-        dt.Rows.Add("Ink", 2, 10D, New DateTime(2016, 5, 1), False)
+        dt.Columns.Add("Stock", GetType(Long))
+        dt.Rows.Add("Paper", 5, 2.5D, New DateTime(2016, 5, 24, 12, 0, 0), True, 7L)
+        dt.Rows.Add("Ink", 2, 10D, New DateTime(2016, 5, 1), False, 0L)
         Return dt
     End Function
 
@@ -25,13 +28,33 @@ Public Class ExcelTests
     Public Sub Xlsx_WriteThenReadBack()
         Dim fullPath As String = Path.Combine(dir, "orders.xlsx")
         Dim result As String = ""
-        Assert.True(XlsxConverter.ToExcel(Orders(), fullPath, result), result)
+        ' Numbers keep the dot under a culture whose decimal separator is a comma.
+        Dim saved As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            Assert.True(XlsxConverter.ToExcel(Orders(), fullPath, result), result)
+        Finally
+            Thread.CurrentThread.CurrentCulture = saved
+        End Try
 
         Dim back As DataTable = XlsxConverter.ToDataTable(fullPath)
-        Assert.Equal({"Item", "Qty", "Price", "Shipped", "Paid"}, back.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal({"Item", "Qty", "Price", "Shipped", "Paid", "Stock"}, back.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(2, back.Rows.Count)
-        Assert.Equal({"Paper", "5", "2.5", "42514.5", "True"}, back.Rows(0).ItemArray)
-        Assert.Equal({"Ink", "2", "10", "42491", "False"}, back.Rows(1).ItemArray)
+        Assert.Equal({"Paper", "5", "2.5", "42514.5", "1", "7"}, back.Rows(0).ItemArray)
+        Assert.Equal({"Ink", "2", "10", "42491", "0", "0"}, back.Rows(1).ItemArray)
+
+        ' Cells are placed by their reference, as Excel writes them: a row may leave out an empty
+        ' cell or reach past the header.
+        Using doc = SpreadsheetDocument.Open(fullPath, True)
+            Dim sheetData = doc.WorkbookPart.WorksheetParts.First.Worksheet.GetFirstChild(Of SheetData)()
+            Assert.Equal({CellValues.String, CellValues.Number, CellValues.Number, CellValues.Number, CellValues.Boolean, CellValues.Number},
+                         sheetData.Elements(Of Row).ElementAt(1).Elements(Of Cell).Select(Function(c) c.DataType.Value).ToArray)
+            sheetData.AppendChild(New Row(New Cell With {.CellReference = "A4", .DataType = CellValues.String, .CellValue = New CellValue("Pen")},
+                                          New Cell With {.CellReference = "C4", .CellValue = New CellValue("1.25")},
+                                          New Cell With {.CellReference = "H4", .DataType = CellValues.String, .CellValue = New CellValue("x")}))
+        End Using
+        Dim pen As DataRow = XlsxConverter.ToDataTable(fullPath).Rows(2)
+        Assert.Equal({"Pen", DBNull.Value, "1.25", DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, "x"}, pen.ItemArray)
     End Sub
 
     <Fact>

@@ -96,6 +96,16 @@ Public Class FormsAndMachineTests
         Assert.True(IsFormOpen(other))
         Assert.Null(GetOpenForm(first))
         Assert.False(CloseForm(first))
+
+        ' A form that cancels its closing stays open, and CloseForm tries it only once.
+        Dim tries As Integer = 0
+        AddHandler other.FormClosing, Sub(sender, e)
+                                          tries += 1
+                                          e.Cancel = (tries = 1)
+                                      End Sub
+        Assert.True(CloseForm(other))
+        Assert.Equal(1, tries)
+        Assert.True(IsFormOpen(other))
         other.Close()
 
         Dim sw As Stopwatch = Stopwatch.StartNew()

@@ -1,3 +1,4 @@
+Imports System.ComponentModel
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports ObvaRix.Mail
@@ -39,6 +40,15 @@ Public Class MailTests
             Assert.Equal("report.txt", attach.ContentDisposition.FileName)
             Assert.Equal(4, attach.ContentStream.Length)
         End Using
+
+        ' When an asynchronous send ends, the state passed with it (the message) is released and a
+        ' failure keeps its cause. Mono's MailMessage.Dispose leaves attachment streams open, so a
+        ' stream stands for the message here.
+        Dim content As New MemoryStream(New Byte() {1})
+        Dim refused As New IOException("refused")
+        Dim failure = Assert.Throws(Of Exception)(Sub() Call New SecureMail().OnMessageSent(Nothing, New AsyncCompletedEventArgs(refused, False, content)))
+        Assert.Same(refused, failure.InnerException)
+        Assert.False(content.CanRead)
     End Sub
 
 End Class

@@ -134,6 +134,8 @@ Public Class MiscTests
         Assert.Equal(18, GetWeekOfYear(#5/1/2016#, DayOfWeek.Sunday, "en-GB"))
         Assert.Equal(21, GetWeekOfYear(#5/24/2016#, DayOfWeek.Sunday, "en-GB"))
         Assert.Equal(4, GetWeekOfMonth(#5/24/2016#, DayOfWeek.Sunday, CultureInfoName:="en-GB"))
+        ' 1 January 2021 falls in the last week of 2020.
+        Assert.Equal(3, GetWeekOfMonth(#1/10/2021#, DayOfWeek.Sunday, CultureInfoName:="en-GB"))
     End Sub
 
     <Serializable>

@@ -75,6 +75,10 @@ Public Class SqlTests
         Dim encrypted As String = Encrypt("pw1")
         Assert.Equal("pw1", SqlConnect.GetPassword("Data Source=srv;User ID=app;Password=" & encrypted))
         Assert.EndsWith(";User ID=app;Password=pw1", New SqlConnect("srv", "db", "app", encrypted).ToString)
+        ' A password that itself reads as a ciphertext is decrypted once only, copies included.
+        Dim twice As New SqlConnect("srv", "db", "app", Encrypt(encrypted))
+        Assert.EndsWith(";Password=" & encrypted, twice.ToString)
+        Assert.Equal(twice.ToString, twice.Copy.ToString)
     End Sub
 
     ' Mono has no OLE DB, so only what makes no OleDbConnection is tried.
@@ -103,7 +107,6 @@ Public Class SqlTests
         Dim saved As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
         Try
-            Assert.Equal("'5/24/2016 1:30:00 PM'", #5/24/2016 1:30:00 PM#.Date2Field)
             Assert.Equal("1234.50", "$1,234.50".Num2Field)
             Assert.Equal("-3", "(3)".Num2Field)
             Assert.Equal("0", "abc".Num2Field)
@@ -112,6 +115,12 @@ Public Class SqlTests
             Dim now As String = Now2Field()
             Assert.True(now.StartsWith("'") AndAlso now.EndsWith("'"))
             Assert.True(Math.Abs((Date.Parse(now.Trim("'"c)) - Date.Now).TotalMinutes) < 1)
+
+            ' Dates and numbers read the same whatever the culture.
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+            Assert.Equal("'2016-05-24T13:30:00'", #5/24/2016 1:30:00 PM#.Date2Field)
+            Assert.Matches("^'\d{4}-\d\d-\d\dT\d\d:\d\d:\d\d'$", Now2Field())
+            Assert.Equal("1234.5", 1234.5D.Num2Field)
         Finally
             Thread.CurrentThread.CurrentCulture = saved
         End Try

@@ -40,6 +40,7 @@ Public Class ExcelConverter
                 Try
                     xltConn.Open()
                 Catch ex As Exception
+                    Cursor.Current = Cursors.Default
                     result = ex.Message
                     Return False
                 Finally
@@ -69,7 +70,7 @@ Public Class ExcelConverter
                 For r = 0 To dt.Rows.Count - 1
                     Using xltCmd = New OleDbCommand(qs, xltConn)
                         For c = 0 To dt.Columns.Count - 1
-                            xltCmd.Parameters.AddWithValue("@" & dt.Columns(c).ColumnName.ToString, dt.Rows(r)(c).ToString)
+                            xltCmd.Parameters.AddWithValue("@" & dt.Columns(c).ColumnName.ToString, If(IsDBNull(dt.Rows(r)(c)), DBNull.Value, dt.Rows(r)(c).ToString))
                         Next
                         xltCmd.ExecuteNonQuery()
                         xltCmd.Parameters.Clear()

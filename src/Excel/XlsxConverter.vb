@@ -79,19 +79,20 @@ Namespace Excel
                                     c.CellValue = New CellValue(CDate(sheetRow(col)).ToOADate.ToString(Globalization.CultureInfo.InvariantCulture))
                                     c.DataType = New EnumValue(Of CellValues)(CellValues.Number)
                                 Case GetType(Boolean)
-                                    c.CellValue = New CellValue(sheetRow(col).ToString)
+                                    ' A boolean cell holds 1 or 0; a DBNull stays empty.
+                                    c.CellValue = New CellValue(If(IsDBNull(sheetRow(col)), "", If(CBool(sheetRow(col)), "1", "0")))
                                     c.DataType = New EnumValue(Of CellValues)(CellValues.Boolean)
-                                ' Only these three numeric types are written as numbers. Long,
-                                ' Single and every other type fall to Case Else.
-                                Case GetType(Decimal), GetType(Integer), GetType(Double)
-                                    c.CellValue = New CellValue(sheetRow(col).ToString)
+                                ' These numeric types are written as numbers, with the invariant
+                                ' culture's dot. Every other type falls to Case Else as text.
+                                Case GetType(Decimal), GetType(Integer), GetType(Double), GetType(Long), GetType(Single), GetType(Short), GetType(Byte)
+                                    c.CellValue = New CellValue(Convert.ToString(sheetRow(col), Globalization.CultureInfo.InvariantCulture))
                                     c.DataType = New EnumValue(Of CellValues)(CellValues.Number)
                                 Case GetType(String)
                                     c.CellValue = New CellValue(sheetRow(col).ToString)
-                                    c.DataType = New EnumValue(Of CellValues)(CellValues.InlineString)
+                                    c.DataType = New EnumValue(Of CellValues)(CellValues.String)
                                 Case Else
                                     c.CellValue = New CellValue(sheetRow(col).ToString)
-                                    c.DataType = New EnumValue(Of CellValues)(CellValues.Error)
+                                    c.DataType = New EnumValue(Of CellValues)(CellValues.String)
                             End Select
 
                             newRow.Append(c)
@@ -231,6 +232,10 @@ Namespace Excel
                 rowCollection = sheetData.Descendants(Of Row)()
                 ' Reading first rows as Headers
                 For Each inCell As Cell In rowCollection.ElementAt(0)
+                    ' A header cell left out before this one leaves an unnamed column.
+                    Do While ColumnIndex(inCell, outputData.Columns.Count) > outputData.Columns.Count
+                        outputData.Columns.Add()
+                    Loop
                     ' Obtains the value of inCell
                     outputData.Columns.Add(GetCellValue(xlsx, inCell))
                 Next
@@ -241,10 +246,14 @@ Namespace Excel
                     newRow = outputData.NewRow()
                     ' Read cells value
                     For j As Integer = 0 To inRow.Descendants(Of Cell).Count - 1 Step 1
-                        ' Cells go to columns by their order in the row, not by their cell
-                        ' reference, so a row that leaves out an empty cell shifts later values
-                        ' one column to the left.
-                        newRow.Item(j) = GetCellValue(xlsx, inRow.Descendants(Of Cell).ElementAt(j))
+                        ' Cells go to columns by their cell reference, or by their order in the
+                        ' row when they have none, so a row that leaves out an empty cell keeps
+                        ' later values in place. A cell past the last column gets a new column.
+                        Dim k As Integer = ColumnIndex(inRow.Descendants(Of Cell).ElementAt(j), j)
+                        Do While k >= outputData.Columns.Count
+                            outputData.Columns.Add()
+                        Loop
+                        newRow.Item(k) = GetCellValue(xlsx, inRow.Descendants(Of Cell).ElementAt(j))
                     Next
                     outputData.Rows.Add(newRow)
                 Next
@@ -255,10 +264,21 @@ Namespace Excel
             Return outputData
         End Function
 
+        ' Zero-based column of a cell from the letters of its reference ("C5" gives 2), or position
+        ' when the cell has no reference.
+        Private Shared Function ColumnIndex(xlsxCell As Cell, position As Integer) As Integer
+            If xlsxCell.CellReference Is Nothing Then Return position
+            Dim index As Integer = 0
+            For Each ch As Char In xlsxCell.CellReference.Value.ToUpper.TakeWhile(AddressOf Char.IsLetter)
+                index = index * 26 + Asc(ch) - Asc("A"c) + 1
+            Next
+            Return index - 1
+        End Function
+
         ' It obtains value of the cell
         Private Shared Function GetCellValue(xlsxDoc As SpreadsheetDocument, xlsxCell As Cell) As String
-            ' The shared string table is read only for SharedString cells. Inline strings, as
-            ' written by ToExcel, and numbers return their stored text.
+            ' The shared string table is read only for SharedString cells. Strings, as written by
+            ' ToExcel, and numbers return their stored text.
             Dim stringTablePart As SharedStringTablePart = xlsxDoc.WorkbookPart.SharedStringTablePart
             If xlsxCell IsNot Nothing AndAlso xlsxCell.CellValue IsNot Nothing Then
                 If xlsxCell.CellValue.InnerXml Is Nothing Then Return ""

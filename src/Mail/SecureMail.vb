@@ -75,8 +75,8 @@ Namespace Mail
                 AddHandler SmtpServer.SendCompleted, AddressOf OnMessageSent
                 Dim mail As MailMessage = Me.GetMailMessage 'Completion is handled in OnMessageSent
                 ' The call returns before sending finishes, and the outcome arrives in
-                ' OnMessageSent.
-                SmtpServer.SendAsync(mail, Nothing)
+                ' OnMessageSent, which releases the client and the message passed as its state.
+                SmtpServer.SendAsync(mail, mail)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -87,12 +87,14 @@ Namespace Mail
         ''' exceptions.
         ''' </summary>
         Public Sub OnMessageSent(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+            TryCast(e.UserState, IDisposable)?.Dispose()
+            TryCast(sender, IDisposable)?.Dispose()
             If e.Cancelled Then
                 Throw New Exception("Send cancelled for mail")
             End If
 
             If e.Error IsNot Nothing Then
-                Throw New Exception("Error " & e.Error.Message & " occurred when sending mail")
+                Throw New Exception("Error " & e.Error.Message & " occurred when sending mail", e.Error)
             End If
         End Sub
 

@@ -565,7 +565,10 @@ Namespace Misc
             'ex. GetWeekOfMonth(#5/24/2016#, DayOfWeek.Sunday, CultureInfoName:="en-GB")
 
             'Return Dates' week of Month minus the first week (offset by 1 week of month)
-            Return GetWeekOfYear(d, FirstDayOfWeek, CultureInfoName) - GetWeekOfYear(New Date(d.Year, d.Month, 1), FirstDayOfWeek, CultureInfoName) + 1
+            Dim FirstWeek As Integer = GetWeekOfYear(New Date(d.Year, d.Month, 1), FirstDayOfWeek, CultureInfoName)
+            ' A 1 January in the last week of the year before counts as week 0 of this year.
+            If FirstWeek > GetWeekOfYear(d, FirstDayOfWeek, CultureInfoName) Then FirstWeek = 0
+            Return GetWeekOfYear(d, FirstDayOfWeek, CultureInfoName) - FirstWeek + 1
 
         End Function
 

@@ -77,12 +77,10 @@ Namespace Misc
         <DebuggerHidden>
         Public Function MachineIPv4() As String
             Try
-                ' Keeps the first address in DNS order that is not IPv6 link-local, multicast or
-                ' site-local; an empty list or a lookup failure falls to the fixed string below.
-                Return Net.Dns.GetHostEntry(Net.Dns.GetHostName).AddressList.Where(Function(IPAddress) Not _
-                                                           (IPAddress.IsIPv6LinkLocal OrElse
-                                                           IPAddress.IsIPv6Multicast OrElse
-                                                           IPAddress.IsIPv6SiteLocal)).First.ToString
+                ' Keeps the first IPv4 address in DNS order; an empty list or a lookup failure falls
+                ' to the fixed string below.
+                Return Net.Dns.GetHostEntry(Net.Dns.GetHostName).AddressList.Where(Function(IPAddress) _
+                                                           IPAddress.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).First.ToString
             Catch ex As Exception
                 Return "00000000"
             End Try

@@ -96,7 +96,7 @@ Public Class OleDbConnect
         Return New System.Data.OleDb.OleDbConnection(ToString())
     End Function
     Function Copy() As OleDbConnect
-        Return New OleDbConnect(ToConnection)
+        Return CType(MemberwiseClone(), OleDbConnect)
     End Function
     Shared Function NewConnection(ByVal Server As String, ByVal Database As String) As System.Data.OleDb.OleDbConnection
         Return New System.Data.OleDb.OleDbConnection(NewConnectionString(Server, Database))
@@ -275,7 +275,7 @@ Public Class SqlConnect
         Return New System.Data.SqlClient.SqlConnection(ToString())
     End Function
     Function Copy() As SqlConnect
-        Return New SqlConnect(ToConnection)
+        Return CType(MemberwiseClone(), SqlConnect)
     End Function
     Shared Function NewConnection(ByVal Server As String, ByVal Database As String) As System.Data.SqlClient.SqlConnection
         Return New System.Data.SqlClient.SqlConnection(NewConnectionString(Server, Database))
@@ -292,7 +292,7 @@ Public Class SqlConnect
         If User.TrimSet = "" And Password.TrimSet = "" Then
             Return NewConnectionString(Server, Database)
         Else
-            Return "Data Source=" & Server & ";Initial Catalog=" & Database & ";Persist Security Info=True;User ID=" & User & ";Password=" & EncryptDecrypt.Decrypt(Password)
+            Return "Data Source=" & Server & ";Initial Catalog=" & Database & ";Persist Security Info=True;User ID=" & User & ";Password=" & Password
         End If
     End Function
     Shared Overloads Function TestConnection(ByVal connectionString As String) As Boolean
@@ -442,10 +442,10 @@ Public Module Extensions
     <System.Runtime.CompilerServices.Extension> _
     Public Function Date2Field(ByVal d As Date) As String
         ' d is a Date, so it is turned into text through the current culture and parsed back. The
-        ' literal carries that culture's default date and time format.
+        ' literal carries the sortable ISO 8601 form, which SQL Server reads the same in any language.
         Dim newDate As DateTime
         If DateTime.TryParse(d, newDate) Then
-            Return d.ToString.Str2Field
+            Return d.ToString("s").Str2Field
         Else
             Return "NULL"
         End If
@@ -480,9 +480,9 @@ Public Module Extensions
                 ' for negatives in the current culture. For example, "$1,234.50" under en-US gives
                 ' 1234.50.
                 If Decimal.TryParse(num, NumberStyles.Currency, CultureInfo.CurrentCulture, d) Then
-                    ' The Decimal becomes text through the current culture, keeping its scale and
-                    ' that culture's decimal separator, so 1234.50 stays "1234.50" under en-US.
-                    s = d
+                    ' The Decimal becomes text through the invariant culture, keeping its scale and
+                    ' the dot, so 1234.50 stays "1234.50" under any culture.
+                    s = d.ToString(CultureInfo.InvariantCulture)
                 Else
                 End If
             Else

@@ -8,8 +8,9 @@ Public Module Functions
     ''' a timedate location</returns>
     ''' 
     Public Function Now2Field() As String
-        ' Uses the current culture's default date and time format, wrapped in single quotes.
-        Return "'" & Date.Now.ToString & "'"
+        ' Uses the sortable ISO 8601 form, which SQL Server reads the same in any language,
+        ' wrapped in single quotes.
+        Return "'" & Date.Now.ToString("s") & "'"
     End Function
     ''' <summary>
     ''' Returns a number of blank spaces in a string format that represents a SQL field

@@ -54,12 +54,14 @@ Namespace Windows
         Public Function CloseForm(ByVal f As Form) As Boolean
             Dim result As Boolean = False
             Dim i As Integer = 0
-            ' The index only advances on a miss, because a closed form leaves OpenForms and the
-            ' next form shifts into slot i.
+            ' The index advances on a miss, or when a form stays after Close, because a closed
+            ' form leaves OpenForms and the next form shifts into slot i.
             Do While i < Application.OpenForms.Count
                 ' This matches by Name, so every open form sharing f's name is closed.
                 If Application.OpenForms(i).Name = f.Name Then
+                    Dim frm As Form = Application.OpenForms(i)
                     Application.OpenForms(i).Close()
+                    If i < Application.OpenForms.Count AndAlso Application.OpenForms(i) Is frm Then i += 1
                     result = True
                 Else
                     i += 1
