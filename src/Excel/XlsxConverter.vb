@@ -249,11 +249,12 @@ Namespace Excel
                         ' Cells go to columns by their cell reference, or by their order in the
                         ' row when they have none, so a row that leaves out an empty cell keeps
                         ' later values in place. A cell past the last column gets a new column.
-                        Dim k As Integer = ColumnIndex(inRow.Descendants(Of Cell).ElementAt(j), j)
+                        Dim inCell As Cell = inRow.Descendants(Of Cell).ElementAt(j)
+                        Dim k As Integer = ColumnIndex(inCell, j)
                         Do While k >= outputData.Columns.Count
                             outputData.Columns.Add()
                         Loop
-                        newRow.Item(k) = GetCellValue(xlsx, inRow.Descendants(Of Cell).ElementAt(j))
+                        newRow.Item(k) = GetCellValue(xlsx, inCell)
                     Next
                     outputData.Rows.Add(newRow)
                 Next

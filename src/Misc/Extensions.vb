@@ -565,10 +565,11 @@ Namespace Misc
             'ex. GetWeekOfMonth(#5/24/2016#, DayOfWeek.Sunday, CultureInfoName:="en-GB")
 
             'Return Dates' week of Month minus the first week (offset by 1 week of month)
+            Dim Week As Integer = GetWeekOfYear(d, FirstDayOfWeek, CultureInfoName)
             Dim FirstWeek As Integer = GetWeekOfYear(New Date(d.Year, d.Month, 1), FirstDayOfWeek, CultureInfoName)
             ' A 1 January in the last week of the year before counts as week 0 of this year.
-            If FirstWeek > GetWeekOfYear(d, FirstDayOfWeek, CultureInfoName) Then FirstWeek = 0
-            Return GetWeekOfYear(d, FirstDayOfWeek, CultureInfoName) - FirstWeek + 1
+            If FirstWeek > Week Then FirstWeek = 0
+            Return Week - FirstWeek + 1
 
         End Function
 
