@@ -123,8 +123,8 @@ Public Class ExcelConverter
                 Dim SheetNames() As String = GetSheetNames(ConnString, result)
                 For Each SheetName As String In SheetNames
                     Dim ds2 As New DataSet
-                    Dim cmd As New OleDbDataAdapter($"SELECT * FROM [{SheetName}]", xlConn)
-                    cmd.Fill(ds2)
+                    Dim adapter As New OleDbDataAdapter($"SELECT * FROM [{SheetName}]", xlConn)
+                    adapter.Fill(ds2)
                     ds2.Tables(0).TableName = SheetName
                     ds.Tables.Add(ds2.Tables(0).Copy)
                 Next
@@ -146,7 +146,6 @@ Public Class ExcelConverter
             Try
                 xlConn.Open()
                 Dim List As New List(Of String)
-                Dim i As Integer = 0
                 For Each row As DataRow In xlConn.GetSchema("Tables").Rows
                     List.Add(CStr(row(2)))
                 Next

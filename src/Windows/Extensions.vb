@@ -19,19 +19,19 @@ Namespace Windows
         End Sub
 
         Dim txtNumerics As List(Of TextBox)
-        Dim e As KeyPressEventHandler
+        Dim numericKeyPress As KeyPressEventHandler
         Public Sub IsNumerical(ByRef t As TextBox, Enabled As Boolean)
             If txtNumerics Is Nothing Then txtNumerics = New List(Of TextBox)
-            If e Is Nothing Then e = AddressOf TextboxNumeric_KeyPress
+            If numericKeyPress Is Nothing Then numericKeyPress = AddressOf TextboxNumeric_KeyPress
             If Enabled Then
                 ' The list check keeps one box from getting the handler twice.
                 If Not txtNumerics.Contains(t) Then
-                    AddHandler t.KeyPress, e
+                    AddHandler t.KeyPress, numericKeyPress
                     txtNumerics.Add(t)
                 End If
             Else
                 If txtNumerics.Contains(t) Then
-                    RemoveHandler t.KeyPress, e
+                    RemoveHandler t.KeyPress, numericKeyPress
                     txtNumerics.Remove(t)
                 End If
             End If
