@@ -18,8 +18,7 @@ Namespace Excel
         <DebuggerHidden>
         Public Shared Function ToExcel(dt As DataTable, fullPath As String) As Boolean
             ' This overload drops the error text and reports only success or failure.
-            Dim tmp As String = ""
-            Return ToExcel(dt, fullPath, tmp)
+            Return ToExcel(dt, fullPath, "")
         End Function
 
         ''' <summary>
@@ -58,7 +57,7 @@ Namespace Excel
                     Dim wsPart As WorksheetPart = wbPart.WorksheetParts.FirstOrDefault
                     Dim sheetData As SheetData = wsPart.Worksheet.Elements(Of SheetData)().First()
                     Dim headerRow = sheetData.AppendChild(New Row())
-                    For col As Integer = 0 To dt.Columns.Count - 1 Step 1
+                    For col As Integer = 0 To dt.Columns.Count - 1
                         Dim headerCell As Cell = New Cell() With {
                             .CellValue = New CellValue(dt.Columns(col).ColumnName),
                             .DataType = New EnumValue(Of CellValues)(CellValues.String)}
@@ -118,8 +117,7 @@ Namespace Excel
         ''' <param name="fullPath">Full Path of XLSX file</param>
         ''' <returns></returns>
         Public Shared Function NewEmptyExcel(fullPath As String)
-            Dim tmp As String = ""
-            Return NewEmptyExcel(fullPath, tmp)
+            Return NewEmptyExcel(fullPath, "")
         End Function
 
         ''' <summary>
@@ -182,8 +180,7 @@ Namespace Excel
         ''' <param name="SheetIndex">Sheet Index inside of file</param>
         ''' <returns></returns>
         Public Shared Function ToDataTable(fullPath As String, SheetIndex As Integer) As DataTable
-            Dim tmp As String = ""
-            Return ToDataTable(fullPath, SheetIndex, tmp)
+            Return ToDataTable(fullPath, SheetIndex, "")
         End Function
 
         ''' <summary>
@@ -219,8 +216,7 @@ Namespace Excel
                     relid = sheets(SheetIndex).Id.Value
                 Catch ex As Exception
                     result = "SheetIndex does not exist!: " + ex.Message
-                    outputData = Nothing
-                    Return outputData
+                    Return Nothing
                 End Try
                 ' Obtaining worksheet
                 worksheetPart = xlsx.WorkbookPart.GetPartById(relid)
@@ -228,7 +224,7 @@ Namespace Excel
                 worksheet = worksheetPart.Worksheet
                 ' Obtains SheetData;
                 sheetData = worksheet.GetFirstChild(Of SheetData)()
-                ' Obtains _Row collection
+                ' Obtains Row collection
                 rowCollection = sheetData.Descendants(Of Row)()
                 ' Reading first rows as Headers
                 For Each inCell As Cell In rowCollection.ElementAt(0)
@@ -240,12 +236,12 @@ Namespace Excel
                     outputData.Columns.Add(GetCellValue(xlsx, inCell))
                 Next
 
-                ' Obtains _Row collection.
+                ' Obtains Row collection.
                 For Each inRow As Row In rowCollection
                     ' The header row is read again here as a data row and removed after the loop.
                     newRow = outputData.NewRow()
                     ' Read cells value
-                    For j As Integer = 0 To inRow.Descendants(Of Cell).Count - 1 Step 1
+                    For j As Integer = 0 To inRow.Descendants(Of Cell).Count - 1
                         ' Cells go to columns by their cell reference, or by their order in the
                         ' row when they have none, so a row that leaves out an empty cell keeps
                         ' later values in place. A cell past the last column gets a new column.
@@ -316,8 +312,7 @@ Namespace Excel
         ''' <param name="fullPath">Full path to file.</param>
         ''' <returns></returns>
         Public Shared Function ToDataSet(fullPath As String) As DataSet
-            Dim tmp As String = ""
-            Return ToDataSet(fullPath, tmp)
+            Return ToDataSet(fullPath, "")
         End Function
 
         ''' <summary>
@@ -331,7 +326,7 @@ Namespace Excel
             Using xlsx As SpreadsheetDocument = SpreadsheetDocument.Open(fullPath, False)
                 ' result is written only by a failing sheet, so after the loop it holds the latest
                 ' failure message or stays unchanged.
-                For i As Integer = 0 To xlsx.WorkbookPart.Workbook.Sheets.Count - 1 Step 1
+                For i As Integer = 0 To xlsx.WorkbookPart.Workbook.Sheets.Count - 1
                     newDataSet.Tables.Add(ToDataTable(fullPath, i, result))
                 Next
             End Using
