@@ -92,7 +92,7 @@ Public Class OleDbConnect
     Overrides Function ToString() As String
         Return NewConnectionString(Me.Server, Me.Database, Me.User, Me.Password)
     End Function
-    Overloads Function ToConnection() As System.Data.OleDb.OleDbConnection
+    Function ToConnection() As System.Data.OleDb.OleDbConnection
         Return New System.Data.OleDb.OleDbConnection(ToString())
     End Function
     Function Copy() As OleDbConnect
@@ -483,11 +483,8 @@ Public Module Extensions
                     ' The Decimal becomes text through the invariant culture, keeping its scale and
                     ' the dot, so 1234.50 stays "1234.50" under any culture.
                     s = d.ToString(CultureInfo.InvariantCulture)
-                Else
                 End If
-            Else
             End If
-        Else
         End If
         Return s
     End Function
@@ -512,11 +509,8 @@ Public Module Extensions
                 Dim b1 As Boolean = b.ToBoolean(CultureInfo.CurrentCulture)
                 If b1 Then
                     s = "1"
-                Else
                 End If
-            Else
             End If
-        Else
         End If
         Return s
     End Function
