@@ -79,8 +79,8 @@ Namespace Misc
             Try
                 ' Keeps the first IPv4 address in DNS order; an empty list or a lookup failure falls
                 ' to the fixed string below.
-                Return Net.Dns.GetHostEntry(Net.Dns.GetHostName).AddressList.Where(Function(IPAddress) _
-                                                           IPAddress.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).First.ToString
+                Return Net.Dns.GetHostEntry(Net.Dns.GetHostName).AddressList.Where(Function(address) _
+                                                           address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).First.ToString
             Catch ex As Exception
                 Return "00000000"
             End Try
@@ -89,9 +89,9 @@ Namespace Misc
         <DebuggerHidden>
         Public Function MachineIPv6() As String
             Try
-                Return Net.Dns.GetHostEntry(Net.Dns.GetHostName).AddressList.Where(Function(IPAddress) (IPAddress.IsIPv6LinkLocal OrElse
-                                                           IPAddress.IsIPv6Multicast OrElse
-                                                           IPAddress.IsIPv6SiteLocal)).First.ToString
+                Return Net.Dns.GetHostEntry(Net.Dns.GetHostName).AddressList.Where(Function(address) (address.IsIPv6LinkLocal OrElse
+                                                           address.IsIPv6Multicast OrElse
+                                                           address.IsIPv6SiteLocal)).First.ToString
             Catch ex As Exception
                 Return "00000000"
             End Try
