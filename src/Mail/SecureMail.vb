@@ -98,7 +98,7 @@ Namespace Mail
             End If
         End Sub
 
-#Region "Partly Not OK"
+#Region "Message Parts"
 
         Public Class PlainTextBody
             Implements IDisposable
