@@ -86,9 +86,6 @@ Namespace Excel
                                 Case GetType(Decimal), GetType(Integer), GetType(Double), GetType(Long), GetType(Single), GetType(Short), GetType(Byte)
                                     c.CellValue = New CellValue(Convert.ToString(sheetRow(col), Globalization.CultureInfo.InvariantCulture))
                                     c.DataType = New EnumValue(Of CellValues)(CellValues.Number)
-                                Case GetType(String)
-                                    c.CellValue = New CellValue(sheetRow(col).ToString)
-                                    c.DataType = New EnumValue(Of CellValues)(CellValues.String)
                                 Case Else
                                     c.CellValue = New CellValue(sheetRow(col).ToString)
                                     c.DataType = New EnumValue(Of CellValues)(CellValues.String)

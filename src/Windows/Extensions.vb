@@ -60,7 +60,7 @@ Namespace Windows
                 ' This matches by Name, so every open form sharing f's name is closed.
                 If Application.OpenForms(i).Name = f.Name Then
                     Dim frm As Form = Application.OpenForms(i)
-                    Application.OpenForms(i).Close()
+                    frm.Close()
                     If i < Application.OpenForms.Count AndAlso Application.OpenForms(i) Is frm Then i += 1
                     result = True
                 Else
